@@ -20,4 +20,11 @@ Public Class DataConnection
             Return cmd.ExecuteNonQuery()
         End Using
     End Function
+
+    ''' <summary>
+    ''' Closes the connection; the session's local temporary tables go with it.
+    ''' </summary>
+    Public Sub Close()
+        m_Connection.Close()
+    End Sub
 End Class

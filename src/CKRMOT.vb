@@ -21,13 +21,20 @@ Public Class CKRMOT : Implements IDisposable
     ''' </summary>
     Private Shared m_clsConCom As COMLIBRARY.DataConnection
     Private Shared m_clsConKei As COMLIBRARY.DataConnection
+    ''' <summary>
+    ''' The connections that New() made, which Dispose closes. Nothing when the caller's are used.
+    ''' </summary>
+    Private m_clsOwnCom As COMLIBRARY.DataConnection
+    Private m_clsOwnKei As COMLIBRARY.DataConnection
 
     ''' <summary>
-    ''' Builds new connections from CKRConnectionInfo and replaces the shared ones.
+    ''' Builds new connections from CKRConnectionInfo and replaces the shared ones. Dispose closes them.
     ''' </summary>
     Public Sub New()
         m_clsConCom = New COMLIBRARY.DataConnection(CKRConnectionInfo.ConnectionStringCom)
         m_clsConKei = New COMLIBRARY.DataConnection(CKRConnectionInfo.ConnectionStringKei)
+        m_clsOwnCom = m_clsConCom
+        m_clsOwnKei = m_clsConKei
     End Sub
     ''' <summary>
     ''' Reuses connections the caller already holds, so the temporary tables are built where the
@@ -859,10 +866,13 @@ Public Class CKRMOT : Implements IDisposable
 
     ' IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-        ' Disposing does not touch the shared connections; whoever created them keeps ownership.
+        ' Closes the connections that New() made; connections the caller handed in stay open.
         If Not Me.disposedValue Then
             If disposing Then
-
+                If m_clsOwnCom IsNot Nothing Then
+                    m_clsOwnCom.Close()
+                    m_clsOwnKei.Close()
+                End If
             End If
 
             Me.disposedValue = True

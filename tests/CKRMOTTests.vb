@@ -54,8 +54,10 @@ Public Class CKRMOTTests
     Public Sub NewBuildsItsOwnConnectionsFromCKRConnectionInfo()
         ' #KF76 already stands on the test's connection, so MergeKF76 succeeds only on a new one.
         Assert.True(New CKRMOT.CKRMOT(ConCom, ConKei).MergeKF76(3))
-        CKRBASELIBRARY.CKRConnectionInfo.ConnectionStringCom = ConnectionStringCom
-        CKRBASELIBRARY.CKRConnectionInfo.ConnectionStringKei = ConnectionStringKei
+        ' Without the pool, a connection that closes closes its socket.
+        CKRBASELIBRARY.CKRConnectionInfo.ConnectionStringCom = ConnectionStringCom & ";Pooling=false"
+        CKRBASELIBRARY.CKRConnectionInfo.ConnectionStringKei = ConnectionStringKei & ";Pooling=false"
+        Dim sockets = OpenSockets()
         Using mot As New CKRMOT.CKRMOT()
             Assert.True(mot.MergeKF76(3))
             Assert.True(mot.MakeMot())
@@ -64,6 +66,7 @@ Public Class CKRMOTTests
             Assert.True(mot.DropMOT())
             Assert.True(mot.DropKOJKAM())
         End Using
+        Assert.Equal(sockets, OpenSockets())
     End Sub
 
     <Fact>

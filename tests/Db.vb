@@ -8,6 +8,13 @@ Module Db
     Private Const Postgres = "Host=/var/run/postgresql;Username=root;Database=ckrmot"
 
     ''' <summary>
+    ''' The connections open to the stand-in, from any client on this machine.
+    ''' </summary>
+    Public Function OpenSockets() As Integer
+        Return IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = 11433 AndAlso c.State = TcpState.Established)
+    End Function
+
+    ''' <summary>
     ''' Empties every table of both databases.
     ''' </summary>
     Public Sub Reset()
